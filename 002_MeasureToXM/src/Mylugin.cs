@@ -1,0 +1,152 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Windows.Forms;
+
+namespace MeasureToXM
+{
+	public class Mylugin : bpmPlugin.IPlugIn
+	{
+		public Mylugin()
+		{
+		}
+
+		public string FullName => "Xero Application";
+
+		public string DisplayName => "XERO";
+
+		public void Configure(string xml)
+		{
+			Interaction.MsgBox("Hello from inside the plug-in And again Verion 1.0.1");
+		}
+
+		public string PerformAction(bpmPlugin.IPlugIn.PlugInAction action, string xml)
+		{
+			string result = null;
+			bool ExitLoop = false;
+			string FilePath = @"c:\MeasureToXero\";
+			try
+			{
+				if (action == bpmPlugin.IPlugIn.PlugInAction.Load)
+				{
+					Cursor.Current = Cursors.WaitCursor;
+					try
+					{
+						File.Delete(FilePath + "Customer.xml");
+					}
+					catch (Exception exc)
+					{
+						ProjectData.SetProjectError(exc);
+						Exception exp;
+						exp = exc;
+						ProjectData.ClearProjectError();
+					}
+					string arguments = "list";
+					Process.Start(FilePath + "XeroCustList.exe", arguments);
+					string myFilePath;
+					myFilePath = FilePath + "Customer.xml";
+					FileInfo myFile = default;
+					myFile = new FileInfo(fileName: myFilePath);
+					while (!ExitLoop)
+					{
+						if (File.Exists(FilePath + "Customer.xml") & IsFileLocked(file: myFile) == false)
+						{
+							Interaction.MsgBox("Customer is ready", MsgBoxStyle.Information);
+							ExitLoop = true;
+						}
+					}
+					Cursor.Current = Cursors.Default;
+					SupportsAction(action);
+					StreamReader sr;
+					sr = Microsoft.VisualBasic.FileIO.FileSystem.OpenTextFileReader(FilePath + "Customer.xml");
+					xml = sr.ReadToEnd();
+					sr.Close();
+					if (!(Strings.InStr(xml, "Nothing") == 0))
+					{
+						Interaction.MsgBox("Customer data is empty", MsgBoxStyle.Information);
+					}
+					else
+					{
+						File.Delete(FilePath + "Customer.xml");
+						result = xml;
+					}
+				}
+				else
+				{
+					MsgBoxResult vbAnswer;
+					vbAnswer = Interaction.MsgBox("Are you sure you want to load the quote to Xero", MsgBoxStyle.YesNo, "Load Quote");
+					if (vbAnswer == MsgBoxResult.Yes)
+					{
+						StreamWriter sw = new StreamWriter(FilePath + "MyXML.xml");
+						sw.Write(xml);
+						sw.Close();
+						try
+						{
+							Process.Start(FilePath + "XeroCustList.exe", "quote");
+						}
+						catch (Exception exc)
+						{
+							ProjectData.SetProjectError(exc);
+							Exception exp;
+							exp = exc;
+							Interaction.MsgBox(exp.Message);
+							ProjectData.ClearProjectError();
+						}
+					}
+				}
+			}
+			catch (Exception exc)
+			{
+				ProjectData.SetProjectError(exc);
+				Exception exp;
+				exp = exc;
+				Interaction.MsgBox(exp.Message);
+				ProjectData.ClearProjectError();
+			}
+			return result;
+		}
+
+		public bool SupportsAction(bpmPlugin.IPlugIn.PlugInAction action)
+		{
+			switch (action)
+			{
+				case bpmPlugin.IPlugIn.PlugInAction.Load:
+					return true;
+				default:
+					return true;
+			}
+		}
+		public bool IsFileLocked(FileInfo file)
+		{
+			bool functionReturnValue = default;
+			FileStream stream = null;
+			try
+			{
+				stream = file.Open(FileMode.Open, FileAccess.ReadWrite, FileShare.None);
+			}
+			catch (IOException ex)
+			{
+				ProjectData.SetProjectError(ex);
+				IOException exception = ex;
+				// The file is unavailable because it is:
+				// still being written to
+				// or being processed by another thread
+				// or does not exist (has already been processed)
+				functionReturnValue = true;
+				ProjectData.ClearProjectError();
+				return functionReturnValue;
+			}
+			finally
+			{
+				if (stream != null)
+					stream.Close();
+			}
+
+			// file is not locked
+			functionReturnValue = false;
+			return functionReturnValue;
+		}
+	}
+}
