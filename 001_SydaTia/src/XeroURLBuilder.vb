@@ -4,10 +4,9 @@ Public Class XeroURLBuilder
     Public Shared Property APIURL As String = "https://api.xero.com/api.xro/2.0/"
     Public Property EndPoint As String = String.Empty
     ''' <summary>
-    ''' Shared by every builder; when non-empty, BuildStatement appends it as the record path and
-    ''' ignores all filters.
+    ''' When non-empty, BuildStatement appends it as the record path and ignores all filters.
     ''' </summary>
-    Public Shared Property ItemID As String = String.Empty
+    Public Property ItemID As String = String.Empty
     ''' <summary>
     ''' Shared and read only at construction, so set it before creating an Allocations or
     ''' Prepayments builder.
@@ -74,8 +73,7 @@ Public Class XeroURLBuilder
 
     Sub New(ByVal endPoint As String, ByVal itemID As String)
         Me.EndPoint = endPoint
-        ' Overwrites the shared ItemID for every builder; an empty string clears it.
-        XeroURLBuilder.ItemID = itemID
+        Me.ItemID = itemID
     End Sub
 
     Public Sub AddFilter(ByVal propertyName As String, ByVal value As String,
@@ -190,8 +188,6 @@ Public Class XeroURLBuilder
     End Function
 
     Public Overloads Shared Function CreateString(ByVal endPoint As String, Optional ByVal ItemID As String = "") As String
-        ' The default empty ItemID still overwrites the shared ItemID, clearing any earlier record
-        ' path.
         Dim param As New XeroURLBuilder(endPoint, ItemID)
 
         Return param.ToString
