@@ -1331,7 +1331,7 @@ Public Class XeroManager
 
 #Region "PTP recon file / bank transactions "
     Public Function GetBankTrans() As Object
-        Return Nothing
+        Return GetBankTrans("", "")
     End Function
 #End Region
 
@@ -1417,9 +1417,9 @@ Public Class XeroManager
     Public Function GetBankTrans(Optional ByVal filterValue As String = "", Optional ByVal filterPropertyName As String = "") As PaymentList
         Dim Result As New PaymentList
         Try
-            Dim url As XeroURLBuilder = New XeroURLBuilder("Journals")
+            Dim url As XeroURLBuilder = New XeroURLBuilder("BankTransactions")
             Dim response As XmlDocument = Read(url.ToString)
-            Result.LoadXml(response)
+            Result.LoadBankXml(response)
         Catch ex As Exception
             _LastError = ex.Message
             TraceMgr.LogException(ex, FN("BankTransactions"), "", False)

@@ -49,7 +49,7 @@ Public Class XeroTaxRate
         Public Property Rate As String
         Public Property IsCompound As Boolean
         Public Function GetRate() As Decimal
-            Throw New NotImplementedException
+            Return Decimal.Parse(Rate, Globalization.CultureInfo.InvariantCulture)
         End Function
     End Class
 
