@@ -6,7 +6,7 @@ Public Class Form1
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Form2.PrivateAppAuth(PvtConsumerKey, PvtConsumerSecret, ToolStripStatusLabel1, False)
 
-        Dim XeroList As SydaTia.XeroContactList = Main.XeroMgr.GetContactsList(SydaTia.XeroURLBuilder.MethodName.GET_ContactsWITHFilter, "", "Name", "Name")
+        Dim XeroList As SydaTia.XeroContactList = Main.XeroMgr.GetContactsList(SydaTia.XeroURLBuilder.MethodName.Contains, "", "Name", "Name")
         With ListView1
             .Columns.Clear()
             .View = System.Windows.Forms.View.Details ' set the view to the Details view
