@@ -39,7 +39,7 @@ Public Class XeroContactList
 
     End Sub
 
-    Default Public ReadOnly Property Item(contactID As String) As XeroContact
+    Default Public Overloads ReadOnly Property Item(contactID As String) As XeroContact
         Get
             For Each xc As XeroContact In Me
                 ' Case-sensitive comparison; the first matching contact wins.
