@@ -121,7 +121,6 @@ Public Class XeroManager
                 Try
                     Using responseStream As Stream = webEx.Response.GetResponseStream()
                         Dim reader As New StreamReader(responseStream)
-                        reader.BaseStream.Position = 0
                         ResponseString = reader.ReadToEnd()
                         errString = ""
                         If Not String.IsNullOrEmpty(ResponseString) Then
@@ -383,7 +382,7 @@ Public Class XeroManager
             TraceMgr.LogComment("Using RefreshToken: " + MaskToken(token.RefreshToken), "")
             EnableTls11Or12()
 
-            Dim requestUrl As String = "https://identity.xero.com/connect/token"
+            Dim requestUrl As String = XeroURLBuilder.TokenURL
             Dim request As HttpWebRequest = WebRequest.Create(requestUrl)
             request.Method = "POST"
             ' The app authenticates to the token endpoint with HTTP Basic credentials from
@@ -551,7 +550,7 @@ Public Class XeroManager
                     Return RenewTokens("")
                 ElseIf requestEx.ErrorNumber = "403" Then
                     _LastError = _LastError & " Check if Xero organisation is active."
-                ElseIf Not CheckHost("https://api.xero.com") Then
+                ElseIf Not CheckHost(New Uri(XeroURLBuilder.APIURL).GetLeftPart(UriPartial.Authority)) Then
                     _LastError = "Cannot reach Xero server, check internet connection"
                     ex = New Exception(_LastError, webEx)
                 End If
@@ -776,7 +775,7 @@ Public Class XeroManager
                                        newContact.ToXml() &
                                        "</Contacts>"
             ' isUpdate is passed as isAddNew, so True sends PUT and False sends POST.
-            Dim response As String = Write("https://api.xero.com/api.xro/2.0/Contacts", ContactXML, isUpdate)
+            Dim response As String = Write(XeroURLBuilder.APIURL & "Contacts", ContactXML, isUpdate)
             Dim oDoc As New XmlDocument
             oDoc.LoadXml(response)
             ' The caller's object is replaced with the server's copy, which carries the new
@@ -797,7 +796,7 @@ Public Class XeroManager
             Next
             contactXML &= vbCrLf & "</Contacts>"
             TraceMgr.LogComment(contactXML, FN("CreateContacts-xml"))
-            Dim response As String = Write("https://api.xero.com/api.xro/2.0/Contacts", contactXML)
+            Dim response As String = Write(XeroURLBuilder.APIURL & "Contacts", contactXML)
             TraceMgr.LogComment(response, FN("CreateContacts-resp"))
             Dim oDoc As New XmlDocument
             oDoc.LoadXml(response)
@@ -828,7 +827,7 @@ Public Class XeroManager
             End If
             Dim contactXML As String = "<Contacts>" & contact.ToXml() & "</Contacts>"
             ' The response is not parsed. Success means only that Write did not throw.
-            Dim response As String = Write("https://api.xero.com/api.xro/2.0/Contacts", contactXML)
+            Dim response As String = Write(XeroURLBuilder.APIURL & "Contacts", contactXML)
             Return True
         Catch ex As Exception
             TraceMgr.LogException(ex, FN("UpdateContact"), contact.ToXml(), False)
@@ -848,7 +847,7 @@ Public Class XeroManager
             ' A non-empty XeroContactID is appended to the Invoices path as is. In that case the
             ' Type filter and orderBy are not sent.
             If XeroContactID <> "" Then
-                Dim StringWork = "https://api.xero.com/api.xro/2.0/Invoices/" & XeroContactID
+                Dim StringWork = XeroURLBuilder.APIURL & "Invoices/" & XeroContactID
                 response = Read(StringWork)
             Else
                 response = Read(url.ToString)

@@ -2,6 +2,7 @@ Public Class XeroURLBuilder
     ' API Endpoints
 
     Public Shared Property APIURL As String = "https://api.xero.com/api.xro/2.0/"
+    Public Shared Property TokenURL As String = "https://identity.xero.com/connect/token"
     Public Property EndPoint As String = String.Empty
     ''' <summary>
     ''' When non-empty, BuildStatement appends it as the record path and ignores all filters.

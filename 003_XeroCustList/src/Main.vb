@@ -13,6 +13,8 @@ Module Main
         TokenPath = directory & "Token.txt"
         PvtConsumerKey = System.Configuration.ConfigurationSettings.AppSettings("PvtConsumerKey")
         PvtConsumerSecret = System.Configuration.ConfigurationSettings.AppSettings("PvtConsumerSecret")
+        SydaTia.XeroURLBuilder.APIURL = System.Configuration.ConfigurationSettings.AppSettings("XeroAPIURL")
+        SydaTia.XeroURLBuilder.TokenURL = System.Configuration.ConfigurationSettings.AppSettings("XeroTokenURL")
 
         Dim cmdLine As String() = System.Environment.GetCommandLineArgs()
         ' Index 0 is the program path; with no argument the mode is empty and the customer list
