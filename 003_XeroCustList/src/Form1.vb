@@ -54,7 +54,7 @@ Public Class Form1
                 "  <VisitDate /> " + vbCr + _
                 "<VisitTime />  " + _
                 "<Email>" + SecurityElement.Escape(.SelectedItems(0).SubItems(7).Text) + "</Email>" + _
-                "  <Phone2>" + SecurityElement.Escape(.SelectedItems(0).SubItems(5).Text) + "</Phone2> " + _
+                "  <Phone2>" + SecurityElement.Escape(.SelectedItems(0).SubItems(6).Text) + "</Phone2> " + _
                 " <Phone3 /> " + vbCr + "<Phone4 />  <Phone5 />" + _
                 "<PromiseDate/><JobNumber/><PropertyDetails><Occupied>False</Occupied> " + vbCr + _
                 "<Zone/><Map/><Phase/><Tract/><Block/><Lot/></PropertyDetails>" + _
@@ -93,13 +93,14 @@ Public Class Form1
     End Sub
   
     Private Sub Search_TextChanged(sender As Object, e As EventArgs) Handles Search.TextChanged
-        ' Resets the cursor so a changed term is searched again from the top of the list.
-        Row.Text = 0
+        ' Resets the cursor before the first row, so a changed term is searched again from the top
+        ' of the list.
+        Row.Text = -1
     End Sub
 
     Private Sub Search_KeyDown(sender As Object, e As KeyEventArgs) Handles Search.KeyDown
         If IIf(IsDBNull(Search.Text), "", Search.Text) = "" Then
-            Row.Text = 0
+            Row.Text = -1
 
         End If
 
@@ -114,9 +115,9 @@ Public Class Form1
 
         If IIf(IsDBNull(Search.Text), "", Search.Text) = "" Then Exit Sub
 
-        ' CDbl("") would throw, so an empty cursor becomes 0.
+        ' CDbl("") would throw, so an empty cursor starts before the first row.
         If IIf(IsDBNull(Row.Text), "", Row.Text) = "" Then
-            Row.Text = 0
+            Row.Text = -1
         End If
 
         Dim str As String
