@@ -55,7 +55,7 @@ Module ExtensionMethods
             ' Names match ignoring case, and numeric text is also accepted.
             Return [Enum].Parse(enumType, xn.GetText(itemName), True)
         Catch ex As Exception
-            Return 0
+            Return [default]
         End Try
     End Function
 

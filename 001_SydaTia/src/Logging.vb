@@ -110,6 +110,7 @@ Public Class Logging
         ' The writer is closed before the length is read so buffered text is counted and the file
         ' can be deleted.
         tw.Close()
+        tw = Nothing
         ' remove file if empty
         Dim fileInfo As New FileInfo(LogFilePath)
 

@@ -26,11 +26,12 @@ Public Class QuoteList
     Public Sub LoadXml(xml As XmlDocument)
         exemel = xml
         Try
+            Dim first As Integer = MyBase.Count
             For Each xn As XmlNode In xml.SelectNodes("Response/Quotes/Quote")
                 Me.Add(New XeroQuote(xn))
             Next
-            ' The master copy is taken only after every quote node has been parsed.
-            unfilteredList.AddRange(Me)
+            ' The master copy takes the new quotes only after every quote node has been parsed.
+            unfilteredList.AddRange(Me.GetRange(first, MyBase.Count - first))
         Catch ex As Exception
             Throw New Exception("Error occured while loading Quotes", ex)
         End Try
@@ -98,7 +99,7 @@ Public Class QuoteList
             Case XeroQuoteStatusCode.Draft
                 Return "Draft"
             Case XeroQuoteStatusCode.Accepted
-                Return "Awaiting Approval"
+                Return "Accepted"
         End Select
         Return String.Empty
     End Function

@@ -32,7 +32,7 @@ Public Class TrackingCategoryList
     ''' </summary>
     Public Sub LoadXml(xml As XmlDocument)
         ' Loading appends without clearing, so a second load duplicates categories. An error stops
-        ' the loop and is swallowed. Categories added before it are kept, and LoadedAt is already
+        ' the loop and is rethrown. Categories added before it are kept, and LoadedAt is already
         ' updated.
         Try
             _LoadedAt = DateTime.Now
@@ -41,6 +41,7 @@ Public Class TrackingCategoryList
             Next
         Catch ex As Exception
             ' Something went wrong, but at least we have access to the old list
+            Throw
         End Try
     End Sub
 

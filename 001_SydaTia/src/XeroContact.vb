@@ -350,9 +350,8 @@ Public Class XeroContactPhone
     Public Property PhoneCountryCode As String
     Public ReadOnly Property FormattedPhone(ByVal format As String) As String
         Get
-            ' CType of an enum to String gives its numeric value, so [Type] becomes e.g. "2" for
-            ' MOBILE, not the name.
-            Return format.Replace("[Type]", CType(_PhoneType, String)).Replace("[Number]", _PhoneNumber).Replace("[AreaCode]", _PhoneAreaCode).Replace("[CountryCode]", _PhoneCountryCode)
+            ' [Type] becomes the type's name, e.g. "MOBILE".
+            Return format.Replace("[Type]", _PhoneType.ToString()).Replace("[Number]", _PhoneNumber).Replace("[AreaCode]", _PhoneAreaCode).Replace("[CountryCode]", _PhoneCountryCode)
         End Get
     End Property
     ''' <summary>

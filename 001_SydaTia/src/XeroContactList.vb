@@ -13,12 +13,12 @@ Public Class XeroContactList
     Public Sub LoadXml(xml As XmlDocument)
         Try
             ' The path is relative to the document, so its root must be Response. Any failure is
-            ' swallowed and contacts added before it stay.
+            ' rethrown and contacts added before it stay.
             For Each xeroContact As XmlNode In xml.SelectNodes("Response/Contacts/Contact")
                 Me.Add(New XeroContact(xeroContact))
             Next
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -33,8 +33,9 @@ Public Class XeroContactList
                 Me.Add(New XeroContact(xeroContact))
             Next
         Catch ex As Exception
-            ' Failures go to the user in a message box and are not rethrown.
+            ' Failures go to the user in a message box and are rethrown.
             MsgBox("debug: " & ex.Message)
+            Throw
         End Try
 
     End Sub

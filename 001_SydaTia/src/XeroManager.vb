@@ -520,7 +520,7 @@ Public Class XeroManager
             ' catch RequestException. A retry happens only after the tokens were renewed and
             ' saved.
             If HandleRequestEx(ex, "Write", False) Then 'Retry
-                Return Write(url, xml)
+                Return Write(url, xml, isAddNew)
             Else
                 Throw ex
             End If
@@ -710,7 +710,7 @@ Public Class XeroManager
         Dim Result As New XeroContactList
         Try
             If filterPropertyName = "ID" Then
-                Dim url As XeroURLBuilder = New XeroURLBuilder("Contacts/" & orderBy & "")
+                Dim url As XeroURLBuilder = New XeroURLBuilder("Contacts", filterValue)
                 Dim response As XmlDocument = Read(url.ToString)
                 If response IsNot Nothing Then
                     Result.LoadXml(response)
@@ -844,14 +844,11 @@ Public Class XeroManager
             url.OrderBy = orderBy
             Dim Result As New InvoiceList
             Dim response As XmlDocument
-            ' A non-empty XeroContactID is appended to the Invoices path as is. In that case the
-            ' Type filter and orderBy are not sent.
+            ' A non-empty XeroContactID narrows the list to that contact's invoices of this Type.
             If XeroContactID <> "" Then
-                Dim StringWork = XeroURLBuilder.APIURL & "Invoices/" & XeroContactID
-                response = Read(StringWork)
-            Else
-                response = Read(url.ToString)
+                url.AddFilter("Contact.ContactID", XeroContactID, XeroURLBuilder.FilterOperator.AND, False, True)
             End If
+            response = Read(url.ToString)
             If response IsNot Nothing Then
                 Result.LoadXml(response)
             Else
@@ -1236,22 +1233,22 @@ Public Class XeroManager
     Public Function GetPurchaseOrderPdf(XeroPurchaseOrderID As String, filePath As String) As Boolean
         Try
             Dim url As XeroURLBuilder = New XeroURLBuilder("PurchaseOrders", XeroPurchaseOrderID)
-            Dim Stream As Stream = ReadPDF(url.ToString())
-            If Stream Is Nothing Then
-                Throw New Exception("Unable to download purchase order PDF from Xero")
-            End If
-            Dim fileStream As New FileStream(filePath, FileMode.Create)
-            Dim buffer As Byte() = New Byte(32768) {}
-            Dim count As Integer
-            Do
-                count = Stream.Read(buffer, 0, buffer.Length)
-                If count <= 0 Then
-                    Exit Do
+            Using Stream As Stream = ReadPDF(url.ToString())
+                If Stream Is Nothing Then
+                    Throw New Exception("Unable to download purchase order PDF from Xero")
                 End If
-                fileStream.Write(buffer, 0, count)
-            Loop
-            fileStream.Close()
-            fileStream = Nothing
+                Using fileStream As New FileStream(filePath, FileMode.Create)
+                    Dim buffer As Byte() = New Byte(32768) {}
+                    Dim count As Integer
+                    Do
+                        count = Stream.Read(buffer, 0, buffer.Length)
+                        If count <= 0 Then
+                            Exit Do
+                        End If
+                        fileStream.Write(buffer, 0, count)
+                    Loop
+                End Using
+            End Using
             Return True
         Catch ex As Exception
             TraceMgr.LogException(ex, FN("GetPurchaseOrderPdf"), "", True)
@@ -1417,6 +1414,7 @@ Public Class XeroManager
         Dim Result As New PaymentList
         Try
             Dim url As XeroURLBuilder = New XeroURLBuilder("BankTransactions")
+            If filterPropertyName <> "" Then url.AddFilter(filterPropertyName, filterValue, XeroURLBuilder.FilterOperator.AND, False, False, True)
             Dim response As XmlDocument = Read(url.ToString)
             Result.LoadBankXml(response)
         Catch ex As Exception

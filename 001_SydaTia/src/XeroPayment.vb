@@ -198,7 +198,7 @@ Private _PrePaymentID As String
         Dim xnList As XmlNodeList
         Dim xnNode As XmlNode
 
-        For Each xnNode In xml("//LineItems/LineItem")
+        For Each xnNode In xml.SelectSingleNode("LineItems/LineItem")
             If xnNode.Name = "Description" Then
                 Return xnNode.InnerText
             End If
@@ -297,8 +297,8 @@ Private _PrePaymentID As String
     ''' <summary>
     ''' InvoiceID wins over InvoiceNumber, and AccountID wins over Code. With InvoiceID empty and
     ''' InvoiceNumber "INV-1", this gives
-    ''' &lt;Invoice&gt;&lt;InvoiceNumber&gt;INV-1&lt;/InvoiceNumber&gt;&lt;/Invoice&gt;. Values are
-    ''' inserted unescaped, so they must already be valid XML text.
+    ''' &lt;Invoice&gt;&lt;InvoiceNumber&gt;INV-1&lt;/InvoiceNumber&gt;&lt;/Invoice&gt;. The invoice
+    ''' number and reference are escaped, so "A &amp; B" is written as "A &amp;amp; B".
     ''' </summary>
     Function ToXml() As String
 
@@ -307,10 +307,10 @@ Private _PrePaymentID As String
         xml = "<Payment><Invoice>{0}</Invoice><Account>{1}</Account><Date>{2}</Date><Amount>{3}</Amount><Reference>{4}</Reference></Payment>"
 
         Dim inv As String = "<InvoiceID>" & _InvoiceID & "</InvoiceID>"
-        If String.IsNullOrEmpty(_InvoiceID) Then inv = "<InvoiceNumber>" & _Invoicenumber & "</InvoiceNumber>"
+        If String.IsNullOrEmpty(_InvoiceID) Then inv = "<InvoiceNumber>" & System.Security.SecurityElement.Escape(_Invoicenumber) & "</InvoiceNumber>"
         Dim acc As String = "<AccountID>" & _AccountID & "</AccountID>"
         If String.IsNullOrEmpty(_AccountID) Then acc = "<Code>" & _Code & "</Code>"
-        Return String.Format(xml, inv, acc, ToDateString(_Date), _Amount, _Reference)
+        Return String.Format(xml, inv, acc, ToDateString(_Date), _Amount, System.Security.SecurityElement.Escape(_Reference))
 
     End Function
 

@@ -234,14 +234,13 @@ Public Class XeroPurchaseOrder
 
         Try
 
-            ' Clearing happens before the ID check, so a mismatch still leaves the lines emptied
-            ' when append is False.
-            If append = False Then LineItems.Clear()
-
             ' Two orders with empty IDs both pass this check.
             If PurchaseOrderID <> detailedPO.PurchaseOrderID Then
                 Throw New Exception("Purchase Order ID does not match")
             End If
+
+            ' Clearing happens after the ID check, so a mismatch leaves the lines as they were.
+            If append = False Then LineItems.Clear()
             LoadLineItems(detailedPO.purchaseOrderXml)
 
         Catch ex As Exception

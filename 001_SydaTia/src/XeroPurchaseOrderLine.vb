@@ -107,6 +107,8 @@ Public Class XeroPurchaseOrderLine
             .SetText("ItemCode", _ItemCode, True)
             .SetText("AccountCode", _AccountCode, True)
             .SetText("TaxType", _TaxType, True)
+            .SetText("DiscountRate", _DiscountRate, False)
+            .SetText("LineItemID", _LineItemID, False)
             If Tracking.Count > 0 Then
                 With .AppendChild(xdoc.CreateElement("Tracking"))
                     For Each tr In Tracking

@@ -10,6 +10,7 @@ Public Class XeroManagerTests
     Implements IDisposable
 
     Private Const Zeta As String = "00000000-0000-0000-0000-0000000000c1"
+    Private Const Beta As String = "00000000-0000-0000-0000-0000000000c3"
     Private Const Invoice1 As String = "00000000-0000-0000-0000-000000000101"
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly tokenFile As String = Path.Combine(folder, "Token.txt")
@@ -85,7 +86,7 @@ Public Class XeroManagerTests
         Assert.Equal(XeroContactPhone.XeroPhoneType.MOBILE, homes(0).Phones(3).PhoneType)
         Assert.Equal("Beta Trading", mgr.GetContactsList(XeroURLBuilder.MethodName.None, "beta trading", "Name").Single().Name)
         Assert.Equal("Zeta Homes", mgr.GetContact(Zeta).Name)
-        Assert.Equal("Zeta Homes", mgr.GetContactsList(XeroURLBuilder.MethodName.None, "", "ID", Zeta).Single().Name)
+        Assert.Equal("Zeta Homes", mgr.GetContactsList(XeroURLBuilder.MethodName.None, Zeta, "ID").Single().Name)
     End Sub
 
     <Fact>
@@ -115,6 +116,8 @@ Public Class XeroManagerTests
     <Fact>
     Public Sub InvoicesAreListedSubmittedPrintedAndEmailed()
         Assert.Equal({"INV-0001"}, mgr.GetInvoiceList(XeroInvoiceType.ACCREC, "").Select(Function(i) i.InvoiceNumber))
+        Assert.Equal({"BILL-1"}, mgr.GetInvoiceList(XeroInvoiceType.ACCPAY, Beta).Select(Function(i) i.InvoiceNumber))
+        Assert.Empty(mgr.GetInvoiceList(XeroInvoiceType.ACCPAY, Zeta))
         Dim invoice As New XeroInvoice(XeroInvoiceType.ACCREC, mgr.GetContact(Zeta))
         invoice.LineItems.Add(New XeroInvoiceLine With {.Description = "Bench", .Quantity = "2", .UnitAmount = "50.00", .TaxType = "OUTPUT2"})
         Assert.True(mgr.SubmitInvoice(invoice))
@@ -129,7 +132,7 @@ Public Class XeroManagerTests
 
     <Fact>
     Public Sub PaymentsAreAddedAndRead()
-        Assert.True(mgr.AddPayment(New XeroPayment With {.InvoiceNumber = "INV-0001", .Code = "090", .Amount = "15.00", .Date = Date.Today}))
+        Assert.True(mgr.AddPayment(New XeroPayment With {.InvoiceNumber = "INV-0001", .Code = "090", .Amount = "15.00", .Date = Date.Today, .Reference = "Smith & Sons"}))
         Assert.Equal("100.00", Due(Invoice1))
         Dim payment = mgr.GetPayments(mgr.PaymentID, "PaymentID", "Payments").Single()
         Assert.Equal("INV-0001", payment.InvoiceNumber)
@@ -181,6 +184,7 @@ Public Class XeroManagerTests
         quotes.ApplySort(TypeDescriptor.GetProperties(GetType(XeroQuote))("Total"), ListSortDirection.Ascending)
         Assert.Equal({"QU-0002", "QU-0001"}, quotes.Select(Function(q) q.QuoteNumber))
         Assert.Equal("300.00", mgr.GetQuote("00000000-0000-0000-0000-000000000201").Total)
+        Assert.Equal("Accepted", QuoteList.StatusFriendlyName(XeroQuoteStatusCode.Accepted))
 
         Dim quote As New XeroQuote(mgr.GetContact(Zeta)) With {.Reference = "job.msr"}
         quote.LineItems.Add(New XeroQuoteLine With {.Description = "Bench", .Quantity = "3", .UnitAmount = "10.00"})
@@ -196,13 +200,15 @@ Public Class XeroManagerTests
     Public Sub PurchaseOrdersAreListedSubmittedAndPrinted()
         Assert.Equal("PO-0001", mgr.GetPurchaseOrderList().Single().PurchaseOrderNumber)
         Assert.Equal("80.00", mgr.GetPurchaseOrder("00000000-0000-0000-0000-000000000301").Total)
-        Dim order As New XeroPurchaseOrder(mgr.GetContact("00000000-0000-0000-0000-0000000000c3"))
-        order.LineItems.Add(New XeroPurchaseOrderLine With {.Description = "Stone", .Quantity = "1", .UnitAmount = "70.00"})
+        Dim order As New XeroPurchaseOrder(mgr.GetContact(Beta))
+        order.LineItems.Add(New XeroPurchaseOrderLine With {.Description = "Stone", .Quantity = "1", .UnitAmount = "70.00", .DiscountRate = "10"})
         Assert.True(mgr.SubmitPurchaseOrder(order))
         Assert.Equal("PO-0002", order.PurchaseOrderNumber)
         Dim pdf = Path.Combine(folder, "order.pdf")
         Assert.True(mgr.GetPurchaseOrderPdf(order.PurchaseOrderID, pdf))
-        Assert.Contains("PO-0002  Total 70.00", File.ReadAllText(pdf))
+        Assert.Contains("PO-0002  Total 63.00", File.ReadAllText(pdf))
+        ' Each download gives its connection back, so more downloads in a row are still served.
+        Assert.True(Threading.Tasks.Task.Run(Function() mgr.GetPurchaseOrderPdf(order.PurchaseOrderID, pdf) AndAlso mgr.GetPurchaseOrderPdf(order.PurchaseOrderID, pdf)).Wait(10000))
     End Sub
 
     <Fact>

@@ -105,6 +105,12 @@ Public Class XeroXmlWriteTests
     End Sub
 
     <Fact>
+    Public Sub PurchaseOrderLineKeepsItsID()
+        Dim line As New XeroPurchaseOrderLine(Node("<LineItem><Description>Stone</Description><LineItemID>l1</LineItemID></LineItem>", "LineItem"))
+        Assert.Equal("l1", Node(line.ToXml(), "LineItem/LineItemID").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub CreditNoteTakesTheFirstRowsOfItsLines()
         Dim lines(,) As String = {{"Refund", "2", "5.00", "200", "OUTPUT2"}, {"Extra", "1", "1.00", "200", ""}, {"unused", "", "", "", ""}}
         Dim note As New CreateCreditNote With {.ContactID = "c1", .Date = Day, .Reference = "CR"}
