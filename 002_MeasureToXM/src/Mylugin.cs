@@ -42,9 +42,10 @@ namespace MeasureToXM
 						Exception exp;
 						exp = exc;
 						ProjectData.ClearProjectError();
+						throw;
 					}
 					string arguments = "list";
-					Process.Start(FilePath + "XeroCustList.exe", arguments);
+					Process helper = Process.Start(FilePath + "XeroCustList.exe", arguments);
 					string myFilePath;
 					myFilePath = FilePath + "Customer.xml";
 					FileInfo myFile = default;
@@ -55,6 +56,12 @@ namespace MeasureToXM
 						{
 							Interaction.MsgBox("Customer is ready", MsgBoxStyle.Information);
 							ExitLoop = true;
+						}
+						else if (helper.HasExited && !File.Exists(FilePath + "Customer.xml"))
+						{
+							// XeroCustList ended without writing a customer: there is none to return.
+							Cursor.Current = Cursors.Default;
+							return result;
 						}
 					}
 					Cursor.Current = Cursors.Default;
