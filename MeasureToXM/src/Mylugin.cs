@@ -1,5 +1,4 @@
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -9,10 +8,6 @@ namespace MeasureToXM
 {
 	public class Mylugin : bpmPlugin.IPlugIn
 	{
-		public Mylugin()
-		{
-		}
-
 		public string FullName => "Xero Application";
 
 		public string DisplayName => "XERO";
@@ -32,24 +27,9 @@ namespace MeasureToXM
 				if (action == bpmPlugin.IPlugIn.PlugInAction.Load)
 				{
 					Cursor.Current = Cursors.WaitCursor;
-					try
-					{
-						File.Delete(FilePath + "Customer.xml");
-					}
-					catch (Exception exc)
-					{
-						ProjectData.SetProjectError(exc);
-						Exception exp;
-						exp = exc;
-						ProjectData.ClearProjectError();
-						throw;
-					}
-					string arguments = "list";
-					Process helper = Process.Start(FilePath + "XeroCustList.exe", arguments);
-					string myFilePath;
-					myFilePath = FilePath + "Customer.xml";
-					FileInfo myFile = default;
-					myFile = new FileInfo(fileName: myFilePath);
+					File.Delete(FilePath + "Customer.xml");
+					Process helper = Process.Start(FilePath + "XeroCustList.exe", "list");
+					FileInfo myFile = new FileInfo(FilePath + "Customer.xml");
 					while (!ExitLoop)
 					{
 						if (File.Exists(FilePath + "Customer.xml") & IsFileLocked(file: myFile) == false)
@@ -66,11 +46,10 @@ namespace MeasureToXM
 					}
 					Cursor.Current = Cursors.Default;
 					SupportsAction(action);
-					StreamReader sr;
-					sr = Microsoft.VisualBasic.FileIO.FileSystem.OpenTextFileReader(FilePath + "Customer.xml");
+					StreamReader sr = Microsoft.VisualBasic.FileIO.FileSystem.OpenTextFileReader(FilePath + "Customer.xml");
 					xml = sr.ReadToEnd();
 					sr.Close();
-					if (!(Strings.InStr(xml, "Nothing") == 0))
+					if (Strings.InStr(xml, "Nothing") != 0)
 					{
 						Interaction.MsgBox("Customer data is empty", MsgBoxStyle.Information);
 					}
@@ -82,8 +61,7 @@ namespace MeasureToXM
 				}
 				else
 				{
-					MsgBoxResult vbAnswer;
-					vbAnswer = Interaction.MsgBox("Are you sure you want to load the quote to Xero", MsgBoxStyle.YesNo, "Load Quote");
+					MsgBoxResult vbAnswer = Interaction.MsgBox("Are you sure you want to load the quote to Xero", MsgBoxStyle.YesNo, "Load Quote");
 					if (vbAnswer == MsgBoxResult.Yes)
 					{
 						StreamWriter sw = new StreamWriter(FilePath + "MyXML.xml");
@@ -95,22 +73,14 @@ namespace MeasureToXM
 						}
 						catch (Exception exc)
 						{
-							ProjectData.SetProjectError(exc);
-							Exception exp;
-							exp = exc;
-							Interaction.MsgBox(exp.Message);
-							ProjectData.ClearProjectError();
+							Interaction.MsgBox(exc.Message);
 						}
 					}
 				}
 			}
 			catch (Exception exc)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception exp;
-				exp = exc;
-				Interaction.MsgBox(exp.Message);
-				ProjectData.ClearProjectError();
+				Interaction.MsgBox(exc.Message);
 			}
 			return result;
 		}
@@ -127,23 +97,18 @@ namespace MeasureToXM
 		}
 		public bool IsFileLocked(FileInfo file)
 		{
-			bool functionReturnValue = default;
 			FileStream stream = null;
 			try
 			{
 				stream = file.Open(FileMode.Open, FileAccess.ReadWrite, FileShare.None);
 			}
-			catch (IOException ex)
+			catch (IOException)
 			{
-				ProjectData.SetProjectError(ex);
-				IOException exception = ex;
 				// The file is unavailable because it is:
 				// still being written to
 				// or being processed by another thread
 				// or does not exist (has already been processed)
-				functionReturnValue = true;
-				ProjectData.ClearProjectError();
-				return functionReturnValue;
+				return true;
 			}
 			finally
 			{
@@ -152,8 +117,7 @@ namespace MeasureToXM
 			}
 
 			// file is not locked
-			functionReturnValue = false;
-			return functionReturnValue;
+			return false;
 		}
 	}
 }
