@@ -10,7 +10,7 @@ Public Class QuoteList
 
     Inherits System.Collections.Generic.List(Of XeroQuote)
     Implements System.ComponentModel.IBindingList
-    Private exemel As XmlDocument
+    Private quotes As XmlDocument
     Dim unfilteredList As New List(Of XeroQuote)
     Private _StatusFilter As XeroQuoteStatusCode
     Private _IsSorted As Boolean = False
@@ -24,7 +24,7 @@ Public Class QuoteList
     End Sub
 
     Public Sub LoadXml(xml As XmlDocument)
-        exemel = xml
+        quotes = xml
         Try
             Dim first As Integer = MyBase.Count
             For Each xn As XmlNode In xml.SelectNodes("Response/Quotes/Quote")
