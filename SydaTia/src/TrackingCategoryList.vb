@@ -97,7 +97,7 @@ Public Class TrackingCategoryList
 
         Public Sub New(ByVal propertySort As PropertyDescriptor,
 ByVal direction As ListSortDirection)
-            MyClass.PropertySort = propertySort
+            Me.PropertySort = propertySort
             Me.Direction = direction
         End Sub
         Public Sub New(propertyName As String, direction As ListSortDirection)

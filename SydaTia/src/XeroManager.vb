@@ -290,7 +290,7 @@ Public Class XeroManager
         End Try
 
         ' Extract the token values separated by semicolons...
-        Dim Tokens() As String = (FileContents + ";;;").Split(CType(";", Char))
+        Dim Tokens() As String = (FileContents + ";;;").Split(";"c)
 
         ' The three semicolons appended above guarantee at least four parts, so indexes 0 to 2
         ' exist even for a short or empty file: "abc;def" becomes "abc", "def", "", "". The order
@@ -1002,9 +1002,9 @@ Public Class XeroManager
 
 
 #Region "CreditNotes API"
-    Public Function AddCreditNote(ByRef Credit As CreateCreditNote, CredLines(,) As String, lCOunt As Integer, Optional CredType As String = "ACCRECCREDIT") As Boolean
+    Public Function AddCreditNote(ByRef Credit As CreateCreditNote, CredLines(,) As String, lCount As Integer, Optional CredType As String = "ACCRECCREDIT") As Boolean
         Try
-            Dim CreditNoteXml As String = Credit.CreateXml(CredType, CredLines, lCOunt)
+            Dim CreditNoteXml As String = Credit.CreateXml(CredType, CredLines, lCount)
             Dim response As String = Write(New XeroURLBuilder("CreditNotes").ToString, CreditNoteXml)
             Dim oDoc As New XmlDocument
             oDoc.LoadXml(response)
@@ -1217,8 +1217,7 @@ Public Class XeroManager
     Public Function SubmitPurchaseOrder(ByRef purchaseOrder As XeroPurchaseOrder) As Boolean
         Try
             Dim purchaseOrderXML As String = ("<PurchaseOrders>" & purchaseOrder.ToXml() & "</PurchaseOrders>")
-            Dim response As String = ""
-            response = Write(New XeroURLBuilder("PurchaseOrders").ToString, purchaseOrderXML, False)
+            Dim response As String = Write(New XeroURLBuilder("PurchaseOrders").ToString, purchaseOrderXML, False)
             Dim oDoc As New XmlDocument
             oDoc.LoadXml(response)
             purchaseOrder = New XeroPurchaseOrder(oDoc.SelectSingleNode("//PurchaseOrders/PurchaseOrder"))

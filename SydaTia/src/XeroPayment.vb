@@ -158,8 +158,6 @@ Private _PrePaymentID As String
     ''' there is no Name.
     ''' </summary>
     Function GetCustomerDetails(xml As XmlNode) As String
-        Dim xn As New System.Xml.XmlDocument
-        Dim xnList As XmlNodeList
         Dim xnNode As XmlNode
 
         For Each xnNode In xml("Contact")
@@ -175,8 +173,6 @@ Private _PrePaymentID As String
     ''' </summary>
     Function GetInvoiceDetails(xml As XmlNode) As String
 
-        Dim xn As New System.Xml.XmlDocument
-        Dim xnList As XmlNodeList
         Dim xnNode As XmlNode
 
         Try
@@ -194,8 +190,6 @@ Private _PrePaymentID As String
 
     Function GetOverPaymentDetails(xml As XmlNode) As String
 
-        Dim xn As New System.Xml.XmlDocument
-        Dim xnList As XmlNodeList
         Dim xnNode As XmlNode
 
         For Each xnNode In xml.SelectSingleNode("LineItems/LineItem")
@@ -307,7 +301,7 @@ Private _PrePaymentID As String
         xml = "<Payment><Invoice>{0}</Invoice><Account>{1}</Account><Date>{2}</Date><Amount>{3}</Amount><Reference>{4}</Reference></Payment>"
 
         Dim inv As String = "<InvoiceID>" & _InvoiceID & "</InvoiceID>"
-        If String.IsNullOrEmpty(_InvoiceID) Then inv = "<InvoiceNumber>" & System.Security.SecurityElement.Escape(_Invoicenumber) & "</InvoiceNumber>"
+        If String.IsNullOrEmpty(_InvoiceID) Then inv = "<InvoiceNumber>" & System.Security.SecurityElement.Escape(_InvoiceNumber) & "</InvoiceNumber>"
         Dim acc As String = "<AccountID>" & _AccountID & "</AccountID>"
         If String.IsNullOrEmpty(_AccountID) Then acc = "<Code>" & _Code & "</Code>"
         Return String.Format(xml, inv, acc, ToDateString(_Date), _Amount, System.Security.SecurityElement.Escape(_Reference))

@@ -146,8 +146,6 @@ Public Class XeroPurchaseOrder
         purchaseOrderXml = xml
         IsNew = False
 
-        Dim xn As XmlNode = xml
-
         'Create a new XeroContact object containing the contact associated with this purchase order
         Contact = New XeroContact(GetContactXml(xml))
 
@@ -156,28 +154,28 @@ Public Class XeroPurchaseOrder
 
         ' Missing dates default to Date.MinValue, which AddDate then omits from ToXml. Missing
         ' enums default to 0.
-        [Date] = xn.GetDate("Date", Date.MinValue)
-        DeliveryDate = xn.GetDate("DeliveryDate", Date.MinValue)
-        LineAmountTypes = xn.GetIntEnum("LineAmountTypes", GetType(XeroLineAmountType), 0)
-        PurchaseOrderNumber = xn.GetText("PurchaseOrderNumber", "")
-        Reference = xn.GetText("Reference", "")
-        BrandingThemeID = xn.GetText("BrandingThemeID", "")
-        CurrencyCode = xn.GetText("CurrencyCode", "")
-        CurrencyRate = xn.GetText("CurrencyRate", "")
-        Status = xn.GetIntEnum("Status", GetType(XeroPurchaseOrderStatusCode), 0)
-        SentToContact = xn.GetBool("SentToContact", False)
-        DeliveryAddress = xn.GetText("DeliveryAddress", "")
-        AttentionTo = xn.GetText("AttentionTo", "")
-        Telephone = xn.GetText("Telephone", "")
-        DeliveryInstructions = xn.GetText("DeliveryInstructions", "")
-        ExpectedArrivalDate = xn.GetDate("ExpectedArrivalDate", Date.MinValue)
-        PurchaseOrderID = xn.GetText("PurchaseOrderID", "")
-        SubTotal = xn.GetText("SubTotal", "")
-        TotalTax = xn.GetText("TotalTax", "")
-        Total = xn.GetText("Total", "")
-        TotalDiscount = xn.GetText("TotalDiscount", "")
-        HasAttachments = xn.GetBool("HasAttachments", False)
-        UpdatedDateUTC = xn.GetText("UpdatedDateUTC", "")
+        [Date] = xml.GetDate("Date", Date.MinValue)
+        DeliveryDate = xml.GetDate("DeliveryDate", Date.MinValue)
+        LineAmountTypes = xml.GetIntEnum("LineAmountTypes", GetType(XeroLineAmountType), 0)
+        PurchaseOrderNumber = xml.GetText("PurchaseOrderNumber", "")
+        Reference = xml.GetText("Reference", "")
+        BrandingThemeID = xml.GetText("BrandingThemeID", "")
+        CurrencyCode = xml.GetText("CurrencyCode", "")
+        CurrencyRate = xml.GetText("CurrencyRate", "")
+        Status = xml.GetIntEnum("Status", GetType(XeroPurchaseOrderStatusCode), 0)
+        SentToContact = xml.GetBool("SentToContact", False)
+        DeliveryAddress = xml.GetText("DeliveryAddress", "")
+        AttentionTo = xml.GetText("AttentionTo", "")
+        Telephone = xml.GetText("Telephone", "")
+        DeliveryInstructions = xml.GetText("DeliveryInstructions", "")
+        ExpectedArrivalDate = xml.GetDate("ExpectedArrivalDate", Date.MinValue)
+        PurchaseOrderID = xml.GetText("PurchaseOrderID", "")
+        SubTotal = xml.GetText("SubTotal", "")
+        TotalTax = xml.GetText("TotalTax", "")
+        Total = xml.GetText("Total", "")
+        TotalDiscount = xml.GetText("TotalDiscount", "")
+        HasAttachments = xml.GetBool("HasAttachments", False)
+        UpdatedDateUTC = xml.GetText("UpdatedDateUTC", "")
 
     End Sub
 

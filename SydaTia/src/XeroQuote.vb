@@ -53,7 +53,7 @@ Public Class XeroQuote
     Public Sub New(xml As XmlNode)
         QuoteXml = xml
         With xml
-            Me.Contact = New XeroContact(CType(.Item("Contact"), XmlNode))
+            Me.Contact = New XeroContact(.Item("Contact"))
             Me.Date = .GetDate("Date", DateTime.MinValue)
             Me.LoadLineItems(xml)
             Me.ExpiryDate = .GetDate("ExpiryDate", DateTime.MinValue)
